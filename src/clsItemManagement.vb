@@ -447,8 +447,8 @@ Public Class clsItemManagement
         Dim dbBrand As New clsDB
 
         Try
-            ' The brand list is always fetched with "tc", whatever the UI language.
-            dbBrand = New clsDB(clsSQL.fetchBrand(False, "tc"))
+            ' The brands are listed in the UI language, the one whose column filterHerb compares.
+            dbBrand = New clsDB(clsSQL.fetchBrand(False, msLang))
 
             pcmb.Items.Clear()
 

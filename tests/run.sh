@@ -1,0 +1,24 @@
+#!/usr/bin/env bash
+# Installs and starts what the tests need (Mono, Xvfb, MariaDB with the schema, Unihan data), then
+# builds everything and runs the tests. Run as root from anywhere in the checkout.
+set -euo pipefail
+cd "$(dirname "$0")/.."
+
+packages="mono-complete xvfb mariadb-server unicode-data"
+if ! dpkg -s $packages >/dev/null 2>&1; then
+    apt-get update -qq
+    DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $packages >/dev/null
+fi
+
+mariadb -e "SELECT 1" >/dev/null 2>&1 || service mariadb start >/dev/null
+mariadb < src/tcma.sql
+mariadb -e "CREATE USER IF NOT EXISTS 'tcma'@'localhost' IDENTIFIED BY 'tcma'; GRANT ALL ON tcma.* TO 'tcma'@'localhost';"
+
+if [ -z "${DISPLAY:-}" ]; then
+    export DISPLAY=:99
+    pgrep -x Xvfb >/dev/null || { Xvfb :99 -screen 0 1280x1024x24 >/dev/null 2>&1 & sleep 2; }
+fi
+
+export MONO_IOMAP=all
+dotnet build DLLItemManagement.sln
+dotnet test tests/Tests.vbproj --no-build

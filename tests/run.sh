@@ -19,6 +19,5 @@ if [ -z "${DISPLAY:-}" ]; then
     pgrep -x Xvfb >/dev/null || { Xvfb :99 -screen 0 1280x1024x24 >/dev/null 2>&1 & sleep 2; }
 fi
 
-export MONO_IOMAP=all
 dotnet build DLLItemManagement.sln
 dotnet test tests/Tests.vbproj --no-build

@@ -16,7 +16,10 @@ mariadb -e "CREATE USER IF NOT EXISTS 'tcma'@'localhost' IDENTIFIED BY 'tcma'; G
 
 if [ -z "${DISPLAY:-}" ]; then
     export DISPLAY=:99
-    pgrep -x Xvfb >/dev/null || { Xvfb :99 -screen 0 1280x1024x24 >/dev/null 2>&1 & sleep 2; }
+    if [ ! -S /tmp/.X11-unix/X99 ]; then
+        Xvfb :99 -screen 0 1280x1024x24 >/dev/null 2>&1 &
+        for i in $(seq 20); do [ -S /tmp/.X11-unix/X99 ] && break; sleep 0.5; done
+    fi
 fi
 
 dotnet build DLLItemManagement.sln

@@ -26,11 +26,11 @@ Public Class clsSQL
     End Function
 
     ''' <summary>
-    ''' The unit columns of type "stk" (stock-in) or else "pres" (prescription), as herb_unit_tc/sc/en.
+    ''' The units in use of type "stk" (stock-in) or else "pres" (prescription), as herb_unit_tc/sc/en.
     ''' </summary>
-    Private Function sUnitColumns(ByVal type As String) As String
+    Private Function sUnitSQL(ByVal type As String) As String
         Dim s As String = "herb_" & IIf(type = "stk", "stk", "pres") & "_unit_"
-        Return "DISTINCT " & s & "tc AS herb_unit_tc, " & s & "sc AS herb_unit_sc, " & s & "en AS herb_unit_en FROM herb WHERE " & s & "tc <> ''"
+        Return "SELECT DISTINCT " & s & "tc AS herb_unit_tc, " & s & "sc AS herb_unit_sc, " & s & "en AS herb_unit_en FROM herb WHERE " & s & "tc <> ''"
     End Function
 
     Public Function fetchHerb() As MySqlCommand
@@ -75,11 +75,11 @@ Public Class clsSQL
     End Function
 
     Public Function fetchHerbUnitByType(ByVal type As String) As MySqlCommand
-        Return cmd("SELECT " & sUnitColumns(type))
+        Return cmd(sUnitSQL(type))
     End Function
 
     Public Function fetchHerbUnit(ByVal type As String, ByVal excludedHerbId As String) As MySqlCommand
-        Return cmd("SELECT " & sUnitColumns(type) & " AND herb_id <> @herb_id", "@herb_id", excludedHerbId)
+        Return cmd(sUnitSQL(type) & " AND herb_id <> @herb_id", "@herb_id", excludedHerbId)
     End Function
 
     Public Function fetchLocation() As MySqlCommand

@@ -211,9 +211,10 @@ Public Class JobTests
         im.addCombo(0, False, picker.DataSource)
         im.addCombo(1, False, picker.DataSource)
         Dim dr As DataRow = NewItem(im, "H100", True)
+        dr("herb_brand_en") = "Cylara's"
         Assert.True(im.bInsertHerb(dr, True, "10", "克", "g", "staff"))
 
-        Assert.Equal("新藥", Table("SELECT herb_name_tc FROM herb WHERE herb_id = 'H100'").Rows(0)(0))
+        Assert.Equal("Cylara's", Table("SELECT herb_brand_en FROM herb WHERE herb_id = 'H100'").Rows(0)(0))
         Assert.Equal("L1,L2", String.Join(",", Table("SELECT location_id FROM current_stock WHERE herb_id = 'H100' ORDER BY location_id").Rows.Cast(Of DataRow).Select(Function(r) r(0))))
         Dim dt As DataTable = Table("SELECT * FROM herbComboDtl WHERE herb_id = 'H100' ORDER BY combo_id")
         Assert.Equal("H001,H004", String.Join(",", dt.Rows.Cast(Of DataRow).Select(Function(r) r("herbComboDtl_herb_id"))))

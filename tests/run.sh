@@ -16,8 +16,9 @@ mariadb -e "CREATE USER IF NOT EXISTS 'tcma'@'localhost' IDENTIFIED BY 'tcma'; G
 
 if [ -z "${DISPLAY:-}" ]; then
     export DISPLAY=:99
-    # A lock or socket left by a server that is gone would stop a new one: start afresh unless it lives.
-    if ! kill -0 $(cat /tmp/.X99-lock 2>/dev/null) 2>/dev/null; then
+    # A lock or socket left by a server that is gone (or not yet reaped) would stop a new one: start
+    # afresh unless it lives.
+    if ! ps -o stat= -p $(cat /tmp/.X99-lock 2>/dev/null || echo 0) 2>/dev/null | grep -qv Z; then
         rm -f /tmp/.X99-lock /tmp/.X11-unix/X99
         Xvfb :99 -screen 0 1280x1024x24 >/dev/null 2>&1 &
         for i in $(seq 20); do [ -S /tmp/.X11-unix/X99 ] && break; sleep 0.5; done

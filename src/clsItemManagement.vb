@@ -117,10 +117,10 @@ Public Class clsItemManagement
             ' The simplified name is shown only for "sc"; tc and en both show the traditional
             ' name. An English name column is shown in every language, lt or py according to
             ' msItemEngName.
-            clsOther.addColumn(pgrd, aHead(1, ivar), "herb_name_tc", 100, 0, IIf(msLang = "sc", False, True), True)
-            clsOther.addColumn(pgrd, aHead(1, ivar), "herb_name_sc", 100, 0, IIf(msLang = "sc", True, False), True)
-            clsOther.addColumn(pgrd, aHead(2, ivar), "herb_name_en_lt", 145, 0, IIf(Me.msItemEngName = "lt", True, False), True)
-            clsOther.addColumn(pgrd, aHead(2, ivar), "herb_name_en_py", 145, 0, IIf(Me.msItemEngName = "py", True, False), True)
+            clsOther.addColumn(pgrd, aHead(1, ivar), "herb_name_tc", 100, 0, msLang <> "sc", True)
+            clsOther.addColumn(pgrd, aHead(1, ivar), "herb_name_sc", 100, 0, msLang = "sc", True)
+            clsOther.addColumn(pgrd, aHead(2, ivar), "herb_name_en_lt", 145, 0, Me.msItemEngName = "lt", True)
+            clsOther.addColumn(pgrd, aHead(2, ivar), "herb_name_en_py", 145, 0, Me.msItemEngName = "py", True)
 
             clsOther.addColumn(pgrd, "", "herb_pinyin", 0, 0, False, True)
             clsOther.addColumn(pgrd, "", "herb_raw_herb", 0, 0, False, True)
@@ -198,8 +198,8 @@ Public Class clsItemManagement
             clsOther.addColumn(pgrd, aHead(1, ivar), "herb_name_sc", 100, 0, bShowHead(ivar, 1), True)
             ' The picker shows one name column in the UI language. For English, msItemEngName
             ' decides between lt and py.
-            clsOther.addColumn(pgrd, aHead(1, ivar), "herb_name_en_lt", 100, 0, IIf((bShowHead(ivar, 2) And msItemEngName = "lt"), True, False), True)
-            clsOther.addColumn(pgrd, aHead(1, ivar), "herb_name_en_py", 100, 0, IIf((bShowHead(ivar, 2) And msItemEngName = "py"), True, False), True)
+            clsOther.addColumn(pgrd, aHead(1, ivar), "herb_name_en_lt", 100, 0, bShowHead(ivar, 2) And msItemEngName = "lt", True)
+            clsOther.addColumn(pgrd, aHead(1, ivar), "herb_name_en_py", 100, 0, bShowHead(ivar, 2) And msItemEngName = "py", True)
 
             clsOther.addColumn(pgrd, "", "herb_pinyin", 0, 0, False, True)
             clsOther.addColumn(pgrd, "", "herb_stk_no", 0, 0, False, True)
@@ -359,8 +359,8 @@ Public Class clsItemManagement
             clsOther.addColumn(pgrd, aHead(0, iAtDtlSelectedLang), "herbComboDtl_herb_id", 80, 0, True, True)
             clsOther.addColumn(pgrd, aHead(1, iAtDtlSelectedLang), "herbComboDtl_herb_name_tc", 120, 0, bShowHead(iAtDtlSelectedLang, 0), True)
             clsOther.addColumn(pgrd, aHead(1, iAtDtlSelectedLang), "herbComboDtl_herb_name_sc", 120, 0, bShowHead(iAtDtlSelectedLang, 1), True)
-            clsOther.addColumn(pgrd, aHead(1, iAtDtlSelectedLang), "herbComboDtl_herb_name_en_lt", 120, 0, IIf((bShowHead(iAtDtlSelectedLang, 2) And msItemEngName = "lt"), True, False), True)
-            clsOther.addColumn(pgrd, aHead(1, iAtDtlSelectedLang), "herbComboDtl_herb_name_en_py", 120, 0, IIf((bShowHead(iAtDtlSelectedLang, 2) And msItemEngName = "py"), True, False), True)
+            clsOther.addColumn(pgrd, aHead(1, iAtDtlSelectedLang), "herbComboDtl_herb_name_en_lt", 120, 0, bShowHead(iAtDtlSelectedLang, 2) And msItemEngName = "lt", True)
+            clsOther.addColumn(pgrd, aHead(1, iAtDtlSelectedLang), "herbComboDtl_herb_name_en_py", 120, 0, bShowHead(iAtDtlSelectedLang, 2) And msItemEngName = "py", True)
 
             clsOther.addColumn(pgrd, "", "herbComboDtl_herb_pinyin", 0, 0, False, True)
 
@@ -789,7 +789,7 @@ Public Class clsItemManagement
                     ' A new item has no ID yet, so its detail rows use "-" as herb_id. They then
                     ' share one herb_id for combo_id numbering. bInsertHerb passes the real
                     ' herb_id to insertHerbComboDetail when saving.
-                    sHerbID = IIf(CStr(Me.sHerbID) = "", "-", CStr(Me.sHerbID))
+                    sHerbID = IIf(Me.sHerbID = "", "-", Me.sHerbID)
 
                     ' While it is being edited, AddNew places the new row last in the view, which
                     ' is why .Count - 1 addresses it. EndEdit commits it into the table.

@@ -647,19 +647,16 @@ Public Class clsItemManagement
             aFilter.Add(sFilter)
 
 
-            Dim sFilterTemp As String = pdv.RowFilter
             '儲存herb_type於combo表, 當作combo的哪項藥物是中藥或非中藥
             If pbHerbMode Then
                 aFilter.Add("herb_type = " & pbHerbType & "")
-                If sFilterTemp.LastIndexOf("herb_combo") > -1 Then
+                If pdv.RowFilter.LastIndexOf("herb_combo") > -1 Then
                     ' Assigning RowFilter below replaces the whole expression, so the herb_combo
                     ' clause that fetchHerbCombo set is copied from the current filter and kept.
                     ' The match ignores case because Boolean concatenation writes True/False.
-                    aFilter.Add(System.Text.RegularExpressions.Regex.Match(pdv.RowFilter, "herb_combo = (true|false)", System.Text.RegularExpressions.RegexOptions.IgnoreCase).Value)
+                    aFilter.Add(Regex.Match(pdv.RowFilter, "herb_combo = (true|false)", RegexOptions.IgnoreCase).Value)
                 End If
             End If
-
-            sFilterTemp = Nothing
 
             ' All conditions are joined with AND into one expression that replaces the old filter.
             ' The keyword clause is always present, so the expression is never empty.
@@ -685,14 +682,12 @@ Public Class clsItemManagement
 
         Try
             aFilter.Add("herb_type = " & pbHerbType & "")
-            Dim sFilter As String = pdv.RowFilter
             ' The herb_combo clause set by fetchHerbCombo is kept, because the assignment below
             ' replaces the whole filter.
-            If sFilter.LastIndexOf("herb_combo") > -1 Then
-                aFilter.Add(System.Text.RegularExpressions.Regex.Match(pdv.RowFilter, "herb_combo = (true|false)", System.Text.RegularExpressions.RegexOptions.IgnoreCase).Value)
+            If pdv.RowFilter.LastIndexOf("herb_combo") > -1 Then
+                aFilter.Add(Regex.Match(pdv.RowFilter, "herb_combo = (true|false)", RegexOptions.IgnoreCase).Value)
             End If
 
-            sFilter = Nothing
             pdv.RowFilter = Join(aFilter.ToArray, " AND ")
         Catch ex As Exception
             EL.errLog(ex, "")

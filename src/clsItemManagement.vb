@@ -36,7 +36,7 @@ Public Class clsItemManagement
     Private cSelectForeColor As System.Drawing.Color = Color.LightSalmon
 
     Private msLang As String = "tc"
-    Private miGuard As String = 0
+    Private miGuard As Integer = 0
 
     Private msItemEngName As String
 

@@ -39,7 +39,7 @@ Public Class RuleTests
             Dim im As New clsItemManagement("tc", 0, "lt")
             im.fetchHerb(Grid())
             im.fetchCombo(Grid(), "")
-            Dim dr As DataRow = JobTests.NewItem(im, "H100", False)
+            Dim dr As DataRow = ItemManagementTests.NewItem(im, "H100", False)
             c.Item2.Invoke(dr)
             Dim bSaved As Boolean = True
             Assert.Equal(c.Item1, Message(Sub() bSaved = im.bInsertHerb(dr, True, "0", "克", "g", "staff")))
@@ -59,7 +59,7 @@ Public Class RuleTests
         im.fetchCombo(Grid(), "")
         im.addCombo(0, False, picker.DataSource)
         im.addCombo(1, True, picker.DataSource)
-        Assert.True(im.bInsertHerb(JobTests.NewItem(im, "H100", combo), False, "", "", "", "staff"))
+        Assert.True(im.bInsertHerb(ItemManagementTests.NewItem(im, "H100", combo), False, "", "", "", "staff"))
         Assert.Equal(stored, String.Join(",", Table("SELECT herbComboDtl_herb_id FROM herbComboDtl WHERE herb_id = 'H100'").Rows.Cast(Of DataRow).Select(Function(r) r(0))))
     End Sub
 
@@ -72,7 +72,7 @@ Public Class RuleTests
         im.fetchHerb(Grid())
         im.fetchCombo(Grid(), "")
         Dim bSaved As Boolean = True
-        Assert.Equal("Save failed", Message(Sub() bSaved = im.bInsertHerb(JobTests.NewItem(im, "H100", False), False, "", "", "", "staff")))
+        Assert.Equal("Save failed", Message(Sub() bSaved = im.bInsertHerb(ItemManagementTests.NewItem(im, "H100", False), False, "", "", "", "staff")))
         Assert.False(bSaved)
         Assert.Equal(0, Table("SELECT * FROM herb WHERE herb_id = 'H100'").Rows.Count)
         Assert.Equal(1, Table("SELECT * FROM current_stock WHERE herb_id = 'H100'").Rows.Count)

@@ -1,9 +1,10 @@
 Imports DLL_Item_Management
 
 ''' <summary>
-''' One test for each job of ../shared/jobs.md.
+''' One test for each task that a program gives clsItemManagement, from the call through the sibling
+''' libraries to MariaDB and back.
 ''' </summary>
-Public Class JobTests
+Public Class ItemManagementTests
     Inherits TestBase
 
     <Theory>
